@@ -143,7 +143,7 @@ Partial Class Common_PrintPreview
         End If
 
         ' Register the client script.
-        ScriptManager.RegisterClientScriptBlock(Me, [GetType](), DateTime.Now.ToString("yyyyMMddHHmmss") & Rnd(1500), Script, True)
+        ClientScript.RegisterClientScriptBlock([GetType](), DateTime.Now.ToString("yyyyMMddHHmmss") & Rnd(1500), Script, True)
     End Sub
 
     Private Function PatientDetails(ByRef _FileData As String) As Boolean
