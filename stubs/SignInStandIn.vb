@@ -1,7 +1,6 @@
 ' Stand-in for the sign-in of the larger program, which is not part of this project. It takes a user
 ' name and a hospital code, stores them as Session("UserName") and Session("HoCode"), and goes back
 ' to the address it was given (ReturnUrl). web.config maps it and names it in the setting SignInUrl.
-Imports System.Web
 
 Public Class SignInStandIn
     Implements IHttpHandler, System.Web.SessionState.IRequiresSessionState

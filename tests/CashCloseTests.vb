@@ -1,5 +1,3 @@
-Imports System.Net
-
 Public Class CashCloseTests
     ''' <summary>
     ''' A verified cash close of a new hospital and user, 10 March 2026, with the given amounts per

@@ -1,5 +1,3 @@
-Imports System.Net
-
 Public Class PrintPreviewTests
     <Fact>
     Public Async Function SessionCheck_SendsToSignIn_AndBackToThePrintAfterSigningIn() As Task

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Xml.Linq
-
 ''' <summary>
 ''' Reaches the started site over HTTP on 127.0.0.1 and its MariaDB database through the connection
 ''' string of src/web.config.

@@ -1,8 +1,3 @@
-Imports System.Configuration
-Imports System.IO
-Imports System.Web
-Imports System.Web.UI
-
 Namespace Cylaza.Mediware.CAS.Core
     Public Class GenFunction
         Private Shared ReadOnly LogLock As New Object

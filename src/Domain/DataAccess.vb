@@ -1,5 +1,3 @@
-Imports System.Configuration
-
 Namespace Cylaza.Mediware.CAS.Domain
     ''' <summary>
     ''' Runs one parameterized query against the database named by the "CAS" connection string.

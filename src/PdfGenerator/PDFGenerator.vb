@@ -1,7 +1,3 @@
-Imports System.Diagnostics
-Imports System.IO
-Imports System.Web
-
 Namespace Cylaza.Mediware.PdfGenerator
     ''' <summary>
     ''' Turns SourceHtmlString into a PDF with wkhtmltopdf and sends it as the whole response.
