@@ -16,16 +16,12 @@ Public Class BloodBankTests
         Return Code
     End Function
 
-    Private Shared Function TextOf(ByVal Html As String) As String
-        Return Regex.Replace(Regex.Replace(PrintArea(Html), "<[^>]+>", " "), "\s+", " ")
-    End Function
-
     <Fact>
     Public Async Function BloodRequest_ShowsTheRequestAndItsPatient() As Task
         Dim HoCode As String = NewHospital()
         Dim Code As String = NewRequest(HoCode, "E", "I")
         Dim Client As HttpClient = Await SignIn(HoCode)
-        Dim Text As String = TextOf(Await Client.GetStringAsync(PrintUrl & "Page=BLOODREQUEST&RequestCode=" & Code))
+        Dim Text As String = PrintText(Await Client.GetStringAsync(PrintUrl & "Page=BLOODREQUEST&RequestCode=" & Code))
         Assert.Contains("Hospital " & HoCode, Text)
         Assert.Contains("Blood Request (Emergency)", Text)
         Assert.Contains("Requested On : 05/03/2026 10:30 AM", Text)
@@ -47,7 +43,7 @@ Public Class BloodBankTests
     Public Async Function BloodRequest_NamesTheRequirementAndGroupTest(ByVal Emergency As String, ByVal GroupTestLab As String, ByVal Requirement As String, ByVal GroupTest As String) As Task
         Dim HoCode As String = NewHospital()
         Dim Client As HttpClient = Await SignIn(HoCode)
-        Dim Text As String = TextOf(Await Client.GetStringAsync(PrintUrl & "Page=BLOODREQUEST&RequestCode=" & NewRequest(HoCode, Emergency, GroupTestLab)))
+        Dim Text As String = PrintText(Await Client.GetStringAsync(PrintUrl & "Page=BLOODREQUEST&RequestCode=" & NewRequest(HoCode, Emergency, GroupTestLab)))
         Assert.Contains("Blood Request (" & Requirement & ")", Text)
         Assert.Matches("Rh : \+ " & Regex.Escape(GroupTest) & " ?Previous", Text)
     End Function
@@ -90,7 +86,7 @@ Public Class BloodBankTests
     Public Async Function StockReport_CountsBagsPerComponent_AndListsThemWithDaysLeft() As Task
         Dim HoCode As String = NewStock()
         Dim Client As HttpClient = Await SignIn(HoCode)
-        Dim Text As String = TextOf(Await Client.GetStringAsync(PrintUrl & "Page=BBSTOCKREPORT"))
+        Dim Text As String = PrintText(Await Client.GetStringAsync(PrintUrl & "Page=BBSTOCKREPORT"))
         Assert.Contains("Component Stock(Bags) FFP 1 RBC 2 Total 3 * Waiting for issue after cross match : 1 Bag(s) [RBC - 1]", Text)
         Assert.Contains("Component : FFP", Text)
         Assert.Contains("1 " & HoCode & "1 A+ 01/12/2026 Donor " & Today.AddDays(26).ToString("dd/MM/yyyy") & " 26 R1 2 " & HoCode & "2 O+", Text)
@@ -100,7 +96,7 @@ Public Class BloodBankTests
     <Fact>
     Public Async Function StockReport_WithNoStock_SaysSo() As Task
         Dim Client As HttpClient = Await SignIn(NewHospital())
-        Dim Text As String = TextOf(Await Client.GetStringAsync(PrintUrl & "Page=BBSTOCKREPORT"))
+        Dim Text As String = PrintText(Await Client.GetStringAsync(PrintUrl & "Page=BBSTOCKREPORT"))
         Assert.Contains("Component Stock(Bags) No stock exists", Text)
         Assert.DoesNotContain("Component :", Text)
     End Function
@@ -109,7 +105,7 @@ Public Class BloodBankTests
     Public Async Function Statistics_CountsBagsPerComponentAndGroup_AndRbcReservation() As Task
         Dim Client As HttpClient = Await SignIn(NewStock())
         Dim Html As String = Await Client.GetStringAsync(PrintUrl & "Page=LOADBLOODSTATISTICS")
-        Dim Text As String = TextOf(Html)
+        Dim Text As String = PrintText(Html)
         Assert.Contains("A+ A- B+ B- AB+ AB- O+ O- Total FFP 1 0 0 0 0 0 0 0 1 RBC 1 0 0 0 0 0 1 0 2", Text)
         Assert.Contains("Reserved 1 0 0 0 0 0 0 0 1 Unresurved 0 0 0 0 0 0 1 0 1", Text)
         Assert.Contains("function calculateTotal(tableSelector)", Html)

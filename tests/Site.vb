@@ -76,6 +76,11 @@ Public Module Site
         Return Area.Trim()
     End Function
 
+    ''' <summary>The text of the print area, its tags dropped and white space folded.</summary>
+    Public Function PrintText(ByVal Html As String) As String
+        Return Regex.Replace(Regex.Replace(PrintArea(Html), "<[^>]+>", " "), "\s+", " ")
+    End Function
+
     ''' <summary>The page's head, which holds its script.</summary>
     Public Function Head(ByVal Html As String) As String
         Return Html.Substring(0, Html.IndexOf("</head>"))
