@@ -17,8 +17,9 @@ Namespace Cylaza.Mediware.CAS.Core
         ''' Appends a dated entry to the day's log file in the folder of the setting LogFolder.
         ''' </summary>
         Public Sub AddToLogFile(ByVal Message As String, ByVal Ex As Exception, ByVal ModuleName As String, ByVal UserCode As String)
+            Dim Stamp As DateTime = DateTime.Now
             Dim Entry As New System.Text.StringBuilder
-            Entry.Append(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " " & Message)
+            Entry.Append(Stamp.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " " & Message)
             If ModuleName <> "" Then Entry.Append(" Module : " & ModuleName)
             If UserCode <> "" Then Entry.Append(" User : " & UserCode)
             Entry.AppendLine()
@@ -26,7 +27,7 @@ Namespace Cylaza.Mediware.CAS.Core
             Dim Folder As String = HttpContext.Current.Server.MapPath(ConfigurationManager.AppSettings("LogFolder"))
             SyncLock LogLock
                 Directory.CreateDirectory(Folder)
-                File.AppendAllText(Path.Combine(Folder, "Log_" & DateTime.Now.ToString("yyyyMMdd") & ".txt"), Entry.ToString)
+                File.AppendAllText(Path.Combine(Folder, "Log_" & Stamp.ToString("yyyyMMdd") & ".txt"), Entry.ToString)
             End SyncLock
         End Sub
 
