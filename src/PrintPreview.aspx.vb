@@ -636,8 +636,7 @@ Partial Class Common_PrintPreview
             CommonFunction.RunScript(Me, "$('.TitleDisplay').css('display', 'none');", True)
             CommonFunction.RunScript(Me, "$('#divTools').css('margin-top', '-35px');", True)
         Catch ex As Exception
-            Dim LogFunction As New GenFunction
-            LogFunction.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & _
+            CommonFunction.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & _
                            " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub
